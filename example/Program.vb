@@ -39,6 +39,9 @@ Public Module Program
         Catch ex As J2.J2Errors.myAppException
             Console.WriteLine($"The host does not save: {ex.Message}")
             Return 2
+        Catch ex As Exception
+            Console.WriteLine(ex.Message)
+            Return 1
         End Try
         Return 0
     End Function
