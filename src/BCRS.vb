@@ -76,7 +76,7 @@ Public Class BCRS
 
         Try
 
-            MsgBox("Redeeming Deposit Coupon!")
+            Trace.WriteLine("Redeeming Deposit Coupon!", "BCRS")
 
             If Me.TypeCodeReference.IsNullOrEmpty Then Throw New System.Exception("Type/Code Reference is not set!")
 
@@ -88,11 +88,11 @@ Public Class BCRS
 
             If oMatch.Success Then
 
-                MsgBox("Regex Match Successful")
+                Trace.WriteLine("Regex Match Successful", "BCRS")
 
                 Dim strValue = oMatch.Groups("Value").Value
 
-                MsgBox(String.Format("Validating Coupon Value: '{0}'", strValue))
+                Trace.WriteLine(String.Format("Validating Coupon Value: '{0}'", strValue), "BCRS")
 
                 oBCRS = BCRSResponse.GetBCRSResponse(Redeem2(strBarCode, strValue, oError))
                 ' The service helpers report failures through oError instead of throwing.
@@ -110,7 +110,7 @@ Public Class BCRS
     End Function
 
     ''' <summary>
-    ''' Same rules as RedeemDepositCoupon, but progress goes to Trace under the "BCRS" category.
+    ''' Same rules as RedeemDepositCoupon, whose progress also goes to Trace under the "BCRS" category.
     ''' ErrorMessage holds only ex.Message, while the full chain is traced.
     ''' </summary>
     Public Function RedeemDepositCouponVFP(ByVal strBarCode As String) As BCRSResponse
@@ -266,6 +266,7 @@ Public Class BCRS
         Dim request As HttpWebRequest = CType(WebRequest.Create(Me.APIEndpoint), HttpWebRequest)
         request.Method = "POST"
         request.Headers.Add("Accept-Encoding:gzip,deflate")
+        request.AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
         request.ContentType = "application/soap+xml;charset=UTF-8;action=""someMethod"""
         Return request
 
@@ -282,7 +283,7 @@ Public Class BCRS
                      <wsse:Username>{0}</wsse:Username>
                      <wsse:Password Type=""http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-username-token-profile-1.0#PasswordText"">{1}</wsse:Password>
                    </wsse:UsernameToken>
-                 </wsse:Security>", Me.APIClientName, Me.APIClientPassword)
+                 </wsse:Security>", SecurityElement.Escape(Me.APIClientName), SecurityElement.Escape(Me.APIClientPassword))
 
     End Function
 
@@ -300,6 +301,7 @@ Public Class BCRS
             Dim request As WebRequest = WebRequest.Create(APIEndpoint)
             request.Method = "POST"
             request.Headers.Add("Accept-Encoding:gzip,deflate")
+            CType(request, HttpWebRequest).AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
             request.ContentType = "application/soap+xml;charset=UTF-8;action=""someMethod"""
 
             Trace.WriteLine("Getting Request Stream ...", "BCRS")
@@ -382,6 +384,7 @@ Public Class BCRS
             Dim request As WebRequest = WebRequest.Create(APIEndpoint)
             request.Method = "POST"
             request.Headers.Add("Accept-Encoding:gzip,deflate")
+            CType(request, HttpWebRequest).AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
             request.ContentType = "application/soap+xml;charset=UTF-8;action=""someMethod"""
             Dim dataStream As Stream = request.GetRequestStream()
 
@@ -429,7 +432,7 @@ Public Class BCRS
                     If Not strHTTPStatusCode.Equals("0") Then
                         Throw New NORVORA.J2Errors.myAppException(CancelRedeem2VFP.Elements.Where(Function(f) f.Name.LocalName.Equals("statusText", StringComparison.InvariantCultureIgnoreCase)).DefaultIfEmpty(New XElement(XName.Get("statusText", ""), "Unknown Error")).Value)
                     Else
-                        Dim intDeposit As Integer = CancelRedeem2VFP.Elements.Where(Function(f) f.Name.LocalName.Equals("deposit", StringComparison.InvariantCultureIgnoreCase)).DefaultIfEmpty(New XElement(XName.Get("deposit", ""), "99999")).Value
+                        Dim intDeposit As Integer = CancelRedeem2VFP.Elements.Where(Function(f) f.Name.LocalName.Equals("deposit", StringComparison.InvariantCultureIgnoreCase)).DefaultIfEmpty(New XElement(XName.Get("deposit", ""), "999999")).Value
                         If Not intDeposit.Equals(CInt(CouponValue.Trim)) Then
                             Throw New NORVORA.J2Errors.myAppException(String.Format("Deposit Value '{0}' and Coupon Value '{1}' do not match!", CancelRedeem2VFP.Elements.Where(Function(f) f.Name.LocalName.Equals("deposit", StringComparison.InvariantCultureIgnoreCase)).DefaultIfEmpty(New XElement(XName.Get("deposit", ""), "ERROR")).Value.Trim, CouponValue))
                         End If

@@ -54,6 +54,7 @@ Public Class PIPreTendered
                 l_Args.SettingValue = l_Settings.SerializeToXML
                 l_Args.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.Save
                 RaiseSettingAction(l_Args)
+                _Settings = l_Settings
 
             End If
         End If
@@ -214,16 +215,19 @@ Public Class PIPreTendered
                                                                      $"New Total: {oTransaction.TransactionHeader.THTotValueTIF.NumRound(2).ToString}" & Environment.NewLine &
                                                                      Environment.NewLine & "Accept?")
                     RaiseEvent AskQuestion(Me, e2)
-                    ' Declining throws, and the host is expected to abort the save on this
-                    ' exception.
-                    If e2.Result <> DialogResult.Yes Then Throw New J2.J2Errors.myAppException("Transaction saving cancelled!")
+                    ' Declining takes the deposit line out again and throws, and the host is
+                    ' expected to abort the save on this exception.
+                    If e2.Result <> DialogResult.Yes Then
+                        oTransaction.TransactionLines.Remove(newItem)
+                        Throw New J2.J2Errors.myAppException("Transaction saving cancelled!")
+                    End If
                 End If
             End If
         End If
     End Sub
 
     ''' <summary>
-    ''' Loads settings once and caches them for the life of the instance. A host that returns no
+    ''' Loads settings once and caches them until EditSettings saves new ones. A host that returns no
     ''' value makes this throw instead of returning Nothing.
     ''' </summary>
     Private Function GetSettings() As clsPluginSettingsPreTendered

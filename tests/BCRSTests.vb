@@ -18,10 +18,11 @@ Public Class BCRSTests
         listener.Stop()
     End Function
 
-    Private Shared Function StartService() As BCRS
+    ''' <summary>The service gzips its answers, as BCRS's requests accept.</summary>
+    Private Shared Function StartService(Optional password As String = "secret") As BCRS
         Dim port = FreePort()
         Dim coupons = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "coupons.txt")
-        Call New Thread(Sub() CouponService.Main({port.ToString(), "pos", "secret", coupons})) With {.IsBackground = True}.Start()
+        Call New Thread(Sub() CouponService.Main({port.ToString(), "pos", password, coupons})) With {.IsBackground = True}.Start()
         For attempt = 1 To 50
             Try
                 Using New TcpClient("127.0.0.1", port)
@@ -31,7 +32,7 @@ Public Class BCRSTests
                 Thread.Sleep(100)
             End Try
         Next
-        Return New BCRS("pos", "secret", $"http://127.0.0.1:{port}/", "STORE 01", "CHAIN01", "REG0001")
+        Return New BCRS("pos", password, $"http://127.0.0.1:{port}/", "STORE 01", "CHAIN01", "REG0001")
     End Function
 
     <Fact>
@@ -46,6 +47,11 @@ Public Class BCRSTests
     End Sub
 
     <Fact>
+    Public Sub RedeemSendsAPasswordWithMarkupCharacters()
+        Assert.True(StartService("s&cret<1").RedeemDepositCouponVFP(Issued).Success)
+    End Sub
+
+    <Fact>
     Public Sub RedeemRefusesADepositThatDiffersFromTheBarcode()
         Dim response = StartService().RedeemDepositCouponVFP(Misrecorded)
         Assert.True(response.Error)
@@ -57,7 +63,7 @@ Public Class BCRSTests
         ' Nothing listens at this endpoint, so a call would come back as an error.
         Dim bcrs As New BCRS("pos", "secret", $"http://127.0.0.1:{FreePort()}/", "S", "C", "R")
         Dim redeemed As BCRSResponse = Nothing
-        Assert.Equal(1, ClosingBoxes(Sub() redeemed = bcrs.RedeemDepositCoupon("98000000001001501234567")))
+        Assert.Equal(0, ClosingBoxes(Sub() redeemed = bcrs.RedeemDepositCoupon("98000000001001501234567")))
         For Each response In {redeemed, bcrs.RedeemDepositCouponVFP("980000000010015012345"), bcrs.CancelRedeemDepositCouponVFP("9810000000100150123456")}
             Assert.Equal({False, False}, {response.Success, response.Error})
         Next
@@ -91,10 +97,10 @@ Public Class BCRSTests
     End Function
 
     <Fact>
-    Public Sub RedeemWithMessageBoxesRedeemsOnce()
+    Public Sub RedeemShowsNoMessageBoxAndRedeemsOnce()
         Dim bcrs = StartService()
         Dim first As BCRSResponse = Nothing, second As BCRSResponse = Nothing
-        Assert.Equal(6, ClosingBoxes(Sub()
+        Assert.Equal(0, ClosingBoxes(Sub()
                                          first = bcrs.RedeemDepositCoupon(Issued)
                                          second = bcrs.RedeemDepositCoupon(Issued)
                                      End Sub))

@@ -46,8 +46,11 @@ Public Class PluginTests
     <Fact>
     Public Sub DecliningTheNewTotalCancelsTheSave()
         Dim host = NewHost("y" & vbLf & "n", "Enabled=True", "BCRSBottleDepositCode=BCRS", "TriggerInSalesDeliveries=Ask")
-        Dim ex = Assert.Throws(Of J2.J2Errors.myAppException)(Sub() Tender(host, "Sales", "Delivery", "BEER33:1"))
+        Dim transaction = Host.NewTransaction("Sales", "Delivery", {"BEER33:1"})
+        Assert.True(host.Plugin.Enabled)
+        Dim ex = Assert.Throws(Of J2.J2Errors.myAppException)(Sub() host.Plugin.PerTendered(transaction))
         Assert.Equal("Transaction saving cancelled!", ex.Message)
+        Assert.Equal(1, transaction.TransactionLines.Count)
     End Sub
 
     <Theory>
@@ -63,9 +66,10 @@ Public Class PluginTests
     Public Sub EditSettingsSavesOnlyWhenTheGridClearsCancel()
         Dim host = NewHost("")
         Assert.False(File.Exists(Path.Combine(host.Folder, "General.xml")))
+        Assert.Equal(0, host.Plugin.SortOrder)
         host.GridPairs = {"SortOrder=7"}
         host.Plugin.EditSettings()
-        Assert.Equal(7, New Host(host.Folder).Plugin.SortOrder)
+        Assert.Equal({7, 7}, {host.Plugin.SortOrder, New Host(host.Folder).Plugin.SortOrder})
     End Sub
 
     <Fact>

@@ -1,8 +1,9 @@
 ' Stand-in for the deposit-refund system's POS receipt SOAP service, which can't be had here. It
 ' answers Redeem2 and CancelRedeem envelopes as BCRS.vb sends them, on 127.0.0.1, for the coupons
 ' the machines issued (a data file: barcode and deposit in cents, one a line), and keeps which of
-' them are redeemed for as long as it runs.
+' them are redeemed for as long as it runs. It compresses its answer when the request accepts gzip.
 Imports System.IO
+Imports System.IO.Compression
 Imports System.Net
 Imports System.Text
 
@@ -22,7 +23,13 @@ Public Module CouponService
             Try
                 Dim bytes = Encoding.UTF8.GetBytes(Answer(XElement.Load(context.Request.InputStream), args(1), args(2), deposits, redeemed).ToString())
                 context.Response.ContentType = "text/xml; charset=utf-8"
-                context.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                Dim body = context.Response.OutputStream
+                If If(context.Request.Headers("Accept-Encoding"), "").Contains("gzip") Then
+                    context.Response.AddHeader("Content-Encoding", "gzip")
+                    body = New GZipStream(body, CompressionMode.Compress)
+                End If
+                body.Write(bytes, 0, bytes.Length)
+                body.Close()
             Catch ex As Exception
                 context.Response.StatusCode = 500
                 Console.WriteLine($"Bad request: {ex.Message}")
