@@ -82,7 +82,7 @@ Public Class BCRS
 
             ' The barcode must be exactly 22 digits: "980", an 8-digit sequence, a 5-digit value
             ' and a 6-digit RVM number. For 9800000000100150123456 the value group is "00150".
-            Dim oRegEx As New Regex("^(?<Prefix>" & "980" & ")(?<Sequence>[0-9]{8})(?<Value>[0-9]{5})(?<RVM>[0-9]{6})$")
+            Dim oRegEx As New Regex("^(?<Prefix>980)(?<Sequence>[0-9]{8})(?<Value>[0-9]{5})(?<RVM>[0-9]{6})$")
 
             Dim oMatch As Match = oRegEx.Match(strBarCode)
 
@@ -122,7 +122,7 @@ Public Class BCRS
 
             If Me.TypeCodeReference.IsNullOrEmpty Then Throw New System.Exception("Type/Code Reference is not set!")
 
-            Dim oRegEx As New Regex("^(?<Prefix>" & "980" & ")(?<Sequence>[0-9]{8})(?<Value>[0-9]{5})(?<RVM>[0-9]{6})$")
+            Dim oRegEx As New Regex("^(?<Prefix>980)(?<Sequence>[0-9]{8})(?<Value>[0-9]{5})(?<RVM>[0-9]{6})$")
 
             Dim oMatch As Match = oRegEx.Match(strBarCode)
 
@@ -159,7 +159,7 @@ Public Class BCRS
 
             If Me.TypeCodeReference.IsNullOrEmpty Then Throw New System.Exception("Type/Code Reference is not set!")
 
-            Dim oRegEx As New Regex("^(?<Prefix>" & "980" & ")(?<Sequence>[0-9]{8})(?<Value>[0-9]{5})(?<RVM>[0-9]{6})$")
+            Dim oRegEx As New Regex("^(?<Prefix>980)(?<Sequence>[0-9]{8})(?<Value>[0-9]{5})(?<RVM>[0-9]{6})$")
 
             Dim oMatch As Match = oRegEx.Match(strBarCode)
 
