@@ -305,12 +305,11 @@ Public Class BCRS
             request.ContentType = "application/soap+xml;charset=UTF-8;action=""someMethod"""
 
             Trace.WriteLine("Getting Request Stream ...", "BCRS")
-            Dim dataStream As Stream = request.GetRequestStream()
 
 
             Dim soapEnvelopeXml As XmlDocument = New XmlDocument()
 
-            Dim strXML As String = String.Format("<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/"">
+            soapEnvelopeXml.LoadXml(String.Format("<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/"">
                                               <s:Header>
                                                 {0}
                                               </s:Header>
@@ -323,9 +322,7 @@ Public Class BCRS
                                                 </ns1:Redeem2>
                                               </s:Body>
                                             </s:Envelope>
-                                            ", GetSecurityHeader(), BarCode, APIBCRSRegistrationNumber, APIStore, APIChain)
-
-            soapEnvelopeXml.LoadXml(strXML)
+                                            ", GetSecurityHeader(), BarCode, APIBCRSRegistrationNumber, APIStore, APIChain))
 
             ' Save it to the webRequest
             Using stream As IO.Stream = request.GetRequestStream()
@@ -386,7 +383,6 @@ Public Class BCRS
             request.Headers.Add("Accept-Encoding:gzip,deflate")
             CType(request, HttpWebRequest).AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
             request.ContentType = "application/soap+xml;charset=UTF-8;action=""someMethod"""
-            Dim dataStream As Stream = request.GetRequestStream()
 
             Dim soapEnvelopeXml As XmlDocument = New XmlDocument()
             soapEnvelopeXml.LoadXml(String.Format("
