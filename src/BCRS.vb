@@ -411,13 +411,13 @@ Public Class BCRS
 
                 Using stream As IO.StreamReader = New IO.StreamReader(response.GetResponseStream())
 
-                    Dim oResponse1 = XElement.Parse(stream.ReadToEnd)
+                    Dim oEnvelope = XElement.Parse(stream.ReadToEnd)
 
-                    WriteInfoToEventLog(oResponse1.ToString, 0)
+                    WriteInfoToEventLog(oEnvelope.ToString, 0)
 
                     ' The body is looked up by local name, ignoring case, in the same way as in
                     ' the redeem path.
-                    Dim oResponse = oResponse1.Elements.Where(Function(f) f.Name.LocalName.Equals("Body", StringComparison.InvariantCultureIgnoreCase))
+                    Dim oResponse = oEnvelope.Elements.Where(Function(f) f.Name.LocalName.Equals("Body", StringComparison.InvariantCultureIgnoreCase))
                     Dim oBCRS = oResponse.DefaultIfEmpty(New XElement(XName.Get("Body", ""), "")).Elements.Where(Function(f) f.Name.LocalName.Equals("CancelRedeemResponse", StringComparison.InvariantCultureIgnoreCase))
                     ' A missing CancelRedeemResponse becomes an empty placeholder, so the status
                     ' check fails with "Unknown Error" instead of a null reference.
